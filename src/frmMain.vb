@@ -18,11 +18,7 @@ Public Class frmMain
 
     Private Sub btnScan_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnScan.Click
         noChanges = chkNoChanges.Checked
-        If ScanRegistry() Then
-            txtLog.AppendText("Scan finished: infected entries were found." & vbCrLf)
-        Else
-            txtLog.AppendText("Scan finished: nothing was found." & vbCrLf)
-        End If
+        txtLog.AppendText(If(ScanRegistry(), "Scan finished: infected entries were found.", "Scan finished: nothing was found.") & vbCrLf)
     End Sub
 
 End Class

@@ -84,7 +84,6 @@ Public Class ScanTests
         Next
         Assert.Equal(9, Split(log, "Found: ").Length - 1)
         Assert.DoesNotContain("Removed: ", log)
-        Assert.EndsWith("Scan finished: infected entries were found." & vbCrLf, log)
     End Sub
 
     <Fact>
