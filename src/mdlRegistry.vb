@@ -382,8 +382,9 @@ nextIteration9:
     ' instead of ctfmon.exe, so it is removed.
     If Not key Is Nothing Then
         Try
-            ' DeleteValue throws when Debugger is absent; the catch skips the log and leaves the
-            ' result unchanged.
+            ' A key without a Debugger value is left: nothing is logged and the result stays
+            ' unchanged, in report mode too.
+            If key.GetValue("Debugger") Is Nothing Then Exit Try
             If Not noChanges Then key.DeleteValue("Debugger")
             WriteText(65, "HKLM\..\Image File Execution Options\ctfmon.exe\Debugger", "")
             ScanRegistry = True
@@ -397,6 +398,7 @@ nextIteration9:
     key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("software\Microsoft\Windows NT\CurrentVersion\Image File Execution Options\conime.exe", True)
     If Not key Is Nothing Then
         Try
+            If key.GetValue("Debugger") Is Nothing Then Exit Try
             If Not noChanges Then key.DeleteValue("Debugger")
             WriteText(65, "HKLM\..\Image File Execution Options\conime.exe\Debugger", "")
             ScanRegistry = True

@@ -3,6 +3,7 @@
 Public Class ScanTests
 
     Const RunKey As String = "Software\Microsoft\Windows\CurrentVersion\Run"
+    Const Ifeo As String = "Software\Microsoft\Windows NT\CurrentVersion\Image File Execution Options\"
     Shared ReadOnly StartupKeys() As Tuple(Of RegistryKey, String) = {
         Tuple.Create(Registry.LocalMachine, RunKey),
         Tuple.Create(Registry.LocalMachine, "Software\Microsoft\Windows\CurrentVersion\RunOnce"),
@@ -75,6 +76,9 @@ Public Class ScanTests
     <Fact>
     Public Sub ReportOnlyLogsAndDeletesNothing()
         SeedWorms()
+        ' Image options keys without a Debugger value are no hijack and are not reported.
+        Seed(Registry.LocalMachine, Ifeo & "ctfmon.exe", "GlobalFlag", 0)
+        Seed(Registry.LocalMachine, Ifeo & "conime.exe", "GlobalFlag", 0)
         Dim log = Scan(True)
         For Each k In StartupKeys
             Assert.True(Exists(k.Item1, k.Item2, "worm"), k.Item2)
@@ -88,7 +92,6 @@ Public Class ScanTests
 
     <Fact>
     Public Sub DebuggerHijacksAreDeleted()
-        Const Ifeo As String = "Software\Microsoft\Windows NT\CurrentVersion\Image File Execution Options\"
         Seed(Registry.LocalMachine, Ifeo & "ctfmon.exe", "Debugger", "C:\WINDOWS\worm.exe")
         Seed(Registry.LocalMachine, Ifeo & "conime.exe", "Debugger", "C:\WINDOWS\worm.exe")
         Dim log = Scan(False)
