@@ -9,7 +9,7 @@ Public Function ScanRegistry() As Boolean
     Dim strData() As String = Nothing
     Dim intct As Integer
     Dim strFileName As String
-    Dim strFileNamel As String
+    Dim strFilePath As String
     Dim blnFound As Boolean
    
     Dim ex As Exception
@@ -34,14 +34,14 @@ Public Function ScanRegistry() As Boolean
             blnFound = True
             ' Lowercased so the name checks below and the VDB lookup can compare against lowercase
             ' text.
-            strFileNamel = LCase(FileNameCleanUp(strData(intct)))
+            strFilePath = LCase(FileNameCleanUp(strData(intct)))
             ' Comparing a String to Nothing is also true for an empty string, so blank results are
             ' skipped too.
-            If strFileNamel = Nothing Then
+            If strFilePath = Nothing Then
                 GoTo nextIteration
             End If
             ' The last element is the file name; with no backslash it is the whole string.
-            strPath = Split(strFileNamel, "\")
+            strPath = Split(strFilePath, "\")
             ' Four characters are cut as the extension, so a name of four characters or fewer
             ' would leave nothing to look up.
             If strPath(UBound(strPath)).Length <= 4 Then
@@ -95,11 +95,11 @@ nextIteration:
         For intct = 0 To UBound(strData)
             
             blnFound = True
-            strFileNamel = LCase(FileNameCleanUp(strData(intct)))
-            If strFileNamel = Nothing Then
+            strFilePath = LCase(FileNameCleanUp(strData(intct)))
+            If strFilePath = Nothing Then
                 GoTo nextIteration2
             End If
-            strPath = Split(strFileNamel, "\")
+            strPath = Split(strFilePath, "\")
             If strPath(UBound(strPath)).Length <= 4 Then
                 GoTo nextIteration2
             End If
@@ -129,11 +129,11 @@ nextIteration2:
         For intct = 0 To UBound(strData)
             
             blnFound = True
-            strFileNamel = LCase(FileNameCleanUp(strData(intct)))
-            If strFileNamel = Nothing Then
+            strFilePath = LCase(FileNameCleanUp(strData(intct)))
+            If strFilePath = Nothing Then
                 GoTo nextIteration3
             End If
-            strPath = Split(strFileNamel, "\")
+            strPath = Split(strFilePath, "\")
             If strPath(UBound(strPath)).Length <= 4 Then
                 GoTo nextIteration3
             End If
@@ -162,11 +162,11 @@ nextIteration3:
         For intct = 0 To UBound(strData)
             
             blnFound = True
-            strFileNamel = LCase(FileNameCleanUp(strData(intct)))
-            If strFileNamel = Nothing Then
+            strFilePath = LCase(FileNameCleanUp(strData(intct)))
+            If strFilePath = Nothing Then
                 GoTo nextIteration4
             End If
-            strPath = Split(strFileNamel, "\")
+            strPath = Split(strFilePath, "\")
             If strPath(UBound(strPath)).Length <= 4 Then
                 GoTo nextIteration4
             End If
@@ -198,11 +198,11 @@ nextIteration4:
         For intct = 0 To UBound(strData)
 
             blnFound = True
-            strFileNamel = LCase(FileNameCleanUp(strData(intct)))
-            If strFileNamel = Nothing Then
+            strFilePath = LCase(FileNameCleanUp(strData(intct)))
+            If strFilePath = Nothing Then
                 GoTo nextIteration5
             End If
-            strPath = Split(strFileNamel, "\")
+            strPath = Split(strFilePath, "\")
             If strPath(UBound(strPath)).Length <= 4 Then
                 GoTo nextIteration5
             End If
@@ -233,11 +233,11 @@ nextIteration5:
         For intct = 0 To UBound(strData)
             
             blnFound = True
-            strFileNamel = LCase(FileNameCleanUp(strData(intct)))
-            If strFileNamel = Nothing Then
+            strFilePath = LCase(FileNameCleanUp(strData(intct)))
+            If strFilePath = Nothing Then
                 GoTo nextIteration6
             End If
-            strPath = Split(strFileNamel, "\")
+            strPath = Split(strFilePath, "\")
             If strPath(UBound(strPath)).Length <= 4 Then
                 GoTo nextIteration6
             End If
@@ -280,11 +280,11 @@ nextIteration6:
         For intct = 0 To UBound(strData)
 
             blnFound = True
-            strFileNamel = LCase(FileNameCleanUp(strData(intct)))
-            If strFileNamel = Nothing Then
+            strFilePath = LCase(FileNameCleanUp(strData(intct)))
+            If strFilePath = Nothing Then
                 GoTo nextIteration7
             End If
-            strPath = Split(strFileNamel, "\")
+            strPath = Split(strFilePath, "\")
             If strPath(UBound(strPath)).Length <= 4 Then
                 GoTo nextIteration7
             End If
@@ -314,11 +314,11 @@ nextIteration7:
         For intct = 0 To UBound(strData)
 
             blnFound = True
-            strFileNamel = LCase(FileNameCleanUp(strData(intct)))
-            If strFileNamel = Nothing Then
+            strFilePath = LCase(FileNameCleanUp(strData(intct)))
+            If strFilePath = Nothing Then
                 GoTo nextIteration8
             End If
-            strPath = Split(strFileNamel, "\")
+            strPath = Split(strFilePath, "\")
             If strPath(UBound(strPath)).Length <= 4 Then
                 GoTo nextIteration8
             End If
@@ -348,11 +348,11 @@ nextIteration8:
         For intct = 0 To UBound(strData)
             
             blnFound = True
-            strFileNamel = LCase(FileNameCleanUp(strData(intct)))
-            If strFileNamel = Nothing Then
+            strFilePath = LCase(FileNameCleanUp(strData(intct)))
+            If strFilePath = Nothing Then
                 GoTo nextIteration9
             End If
-            strPath = Split(strFileNamel, "\")
+            strPath = Split(strFilePath, "\")
             If strPath(UBound(strPath)).Length <= 4 Then
                 GoTo nextIteration9
             End If
